@@ -39,6 +39,7 @@ Public Class ActualizarSistemas
 
     Private Sub _Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Limpiar()
+        leerUbicaciones()
         Me.SetTopLevel(True)
         ' Creamos un hilo para encolar el archivo de actualización
         mThreadFic = New System.Threading.Thread(AddressOf RecorrerSistemas)
@@ -246,6 +247,18 @@ Public Class ActualizarSistemas
         For Each nodo In doc.Item("configuration").Item("Sistemas")
             If nodo.Name = "add" Then
                 Dim cod As String = nodo.Attributes.GetNamedItem("codigo").Value
+                Dim ds As New DetalleSistema
+                ds.CodigoSistema = cod
+                ds.NombreSistema = nodo.Attributes.GetNamedItem("nombre").Value
+                ds.Ubicacion = nodo.Attributes.GetNamedItem("ubicacion").Value
+                Dim chk As New CheckBox
+                chk.Text = ds.NombreSistema
+                chk.Tag = ds
+                chk.ContextMenu = Me.ContextMenu1
+                chk.Checked = True
+                chk.Location = New System.Drawing.Point(2, Me.ClientSize.Height - Me.PictureBox1.Height)
+                Me.ClientSize = New System.Drawing.Size(Me.ClientSize.Width, Me.ClientSize.Height + chk.Height)
+                Me.Controls.Add(chk)
             End If
         Next
         'LA DIRECCION WEB
