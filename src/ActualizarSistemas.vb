@@ -144,6 +144,7 @@ Public Class ActualizarSistemas
             Catch ex As System.Net.WebException
                 MsgBox("No se pudo realizar la conexión con el Servidor de Internet." & vbNewLine & "Se intentará a travez del servidor de actualizaciones local...Aguarde un momento.", MsgBoxStyle.Information, "Update")
                 ubicacionTotal = ubicacion & "\" & nombreArchivo
+                controlUp = False
                 Exit Sub
             Finally
                 Req.Abort()
@@ -163,7 +164,7 @@ Public Class ActualizarSistemas
                     web.DownloadFile(direccionCompletaSistema, ubicacionTotal)
                     Try
                         unRar = """" & ubicacion & "\" & "UnRar"" e -ep -o+ """ & ubicacionTotal & """ """ & ubicacion & """  -x*.jpg"
-                        Shell(unRar, AppWinStyle.Hide)
+                        Shell(unRar, AppWinStyle.Hide, True)
                         MsgBox("Descarga completada...", MsgBoxStyle.Information, "Update web")
                         controlUp = True
                     Catch ex As Exception
@@ -191,8 +192,12 @@ Public Class ActualizarSistemas
             MsgBox(ex.ToString)
         Finally
 
-            Me.Enabled = True
-            Me.Cursor = Cursors.Default
+            If Me.IsHandleCreated Then
+                Me.BeginInvoke(New MethodInvoker(Sub()
+                                                     Me.Enabled = True
+                                                     Me.Cursor = Cursors.Default
+                                                 End Sub))
+            End If
         End Try
 
     End Sub

@@ -7,7 +7,8 @@ Imports System.Xml
 Imports Xunit
 
 ' Pruebas de los trabajos del formulario, a través de su propio código (sus miembros privados por reflexión).
-' Los MsgBox son modales: lo que muestra uno corre en un hilo de fondo y la prueba espera sus archivos.
+' Los MsgBox son modales: lo que muestra uno corre en un hilo de fondo y la prueba espera sus archivos,
+' atendiendo mientras tanto los mensajes de las ventanas creadas en su hilo.
 Public Class ActualizarSistemasTests
 
     Private ReadOnly carpetaExe As String = Path.GetDirectoryName(GetType(ActualizarSistemas).Assembly.Location)
@@ -39,6 +40,7 @@ Public Class ActualizarSistemasTests
     Private Shared Function Esperar(condicion As Func(Of Boolean)) As Boolean
         Dim limite As Date = Now.AddSeconds(30)
         While Not condicion() AndAlso Now < limite
+            Application.DoEvents()
             Thread.Sleep(100)
         End While
         Return condicion()
@@ -81,6 +83,9 @@ Public Class ActualizarSistemasTests
             Dim f As New ActualizarSistemas
             Llamar(f, "leerUbicaciones")
             f.Controls.OfType(Of CheckBox)().First().Checked = False
+            Dim cursorFueraDeSuHilo As New List(Of Boolean)
+            AddHandler f.CursorChanged, Sub() cursorFueraDeSuHilo.Add(f.InvokeRequired)
+            Dim ventana As IntPtr = f.Handle
             Assert.True(Esperar(Function()
                                     Try
                                         Return New TcpClient("127.0.0.1", puerto).Connected
@@ -93,6 +98,15 @@ Public Class ActualizarSistemasTests
             Assert.True(File.Exists(Path.Combine(stock, "Stock.rar")))
             Assert.False(File.Exists(Path.Combine(stock, "Stock.jpg")))
             Assert.Empty(Directory.GetFiles(compras))
+            ' Tras "Descarga completada..." la actualización toca la ventana solo desde el hilo de esta
+            Dim caja As Form = Nothing
+            Assert.True(Esperar(Function()
+                                    caja = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Text = "Update web")
+                                    Return caja IsNot Nothing
+                                End Function))
+            caja.Invoke(New MethodInvoker(AddressOf caja.Close))
+            Assert.True(Esperar(Function() cursorFueraDeSuHilo.Count > 0))
+            Assert.Equal({False}, cursorFueraDeSuHilo)
         Finally
             servidor.Kill()
         End Try
