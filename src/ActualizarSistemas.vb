@@ -97,8 +97,6 @@ Public Class ActualizarSistemas
 
                         Dim ds As DetalleSistema = CType(chk.Tag, DetalleSistema)
 
-                        Dim detalle As String = ds.CodigoSistema + ds.NombreSistema + ds.Ubicacion
-
                         Procesar(ds)
 
                     End If
@@ -121,7 +119,6 @@ Public Class ActualizarSistemas
 
         Dim Req As System.Net.HttpWebRequest
         Dim web As System.Net.WebClient
-        Dim filename As String = ""
         Dim ubicacionTotal As String = ""
         Dim direccionCompletaSistema As String = ""
         Dim nombreArchivo As String = d.NombreSistema + ".rar"
@@ -239,7 +236,6 @@ Public Class ActualizarSistemas
 
         curAssembly = Assembly.GetExecutingAssembly()
         exePath = curAssembly.Location
-        dirPath = exePath
         dirPath = System.IO.Path.GetDirectoryName(exePath)
 
         Dim objInfoArchivo As New FileInfo(dirPath & "\Elrivo2.xml")
@@ -288,7 +284,6 @@ Public Class ActualizarSistemas
 
         curAssembly = Assembly.GetExecutingAssembly()
         exePath = curAssembly.Location
-        dirPath = exePath
         dirPath = System.IO.Path.GetDirectoryName(exePath)
 
         Dim objInfoArchivo As New FileInfo(dirPath & "\Elrivo2.xml")
